@@ -1,12 +1,14 @@
-Imports GallaTor.Common
-Imports GallaTor.Config
-Imports GallaTor.Data
-Imports GallaTor.UI.Core
-Imports GallaTor.Update
-Imports GallaTor.Winforms.Core
+Imports CCalnovel.Common
+Imports CCalnovel.Config
+Imports CCalnovel.Data
+Imports CCalnovel.UI.Core
+Imports CCalnovel.Update
+Imports CCalnovel.Winforms.Core
 Imports Lordaren.Core.Data
+Imports Lordaren.Apps.GestIpg
 Imports Lordaren.Core.Update
 Imports Lordaren.Data
+Imports Lordaren.Elevage.Winforms.KryptonToolkit.Forms.MajIC
 Imports Lordaren.Hosting
 Imports Lordaren.Progs.Objets.Security
 Imports Microsoft.Extensions.DependencyInjection
@@ -40,6 +42,13 @@ Public NotInheritable Class Programme
         _SiteExec = siteExecutionProg
         _ModeExec = modeExecutionProg
         _SpecificUser = specificUser
+        ' The rights settings are built on first use, once Run has set the workers' context.
+        _Services = New ServiceCollection() _
+            .AddTransient(Of FenetrePrincipale)() _
+            .AddTransient(Of MajElement)() _
+            .AddTransient(Of ProcessSqlFile)() _
+            .AddSingleton(Of GestIpgRuntimeSettings)(Function(s) New GestIpgRuntimeSettings(If(specificUser, New Lordaren.Authentication.Entities.User(Environment.UserName)), LordarenSqlServerWorker.Contexte.NewServeurSql)) _
+            .BuildServiceProvider()
     End Sub
 #End Region
 
@@ -141,7 +150,7 @@ Public NotInheritable Class Programme
                                             UserMessage.MessageCritical("UTILISATION IMPOSSIBLE", "L'application '{0}' n'est pas référencée dans le système de gestion des droits.", _ProgName)
                                         Else
                                             Using wnd = _Services.GetRequiredService(Of FenetrePrincipale)()
-                                                wnd.KryptonMode = GallaTor.Winforms.KryptonToolkit.KryptonConfigurationMode.Office2013White
+                                                wnd.KryptonMode = CCalnovel.Winforms.KryptonToolkit.KryptonConfigurationMode.Office2013White
 
                                                 UserMessage.Initialize(New WinformMessageBox(True), New WinformMessageBox(True), New WinformMessageBox(True), New WinformMessageBox(True), New WinformMessageBox(True))
 

@@ -1,4 +1,4 @@
-Imports GallaTor.Config
+Imports CCalnovel.Config
 Namespace Common
 ''' <summary>
 ''' Settings are shared across the process, so Initialize must run before PreProduction is read or
