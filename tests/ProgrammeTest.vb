@@ -32,8 +32,8 @@ Public MustInherit Class ProgrammeTest
     End Function
 
     ''' <summary>Once a visible form of type T (and, when given, of that caption) is shown, runs the action on it.</summary>
-    Protected Shared Sub WhenShown(Of T As Form)(action As Action(Of T), Optional caption As String = Nothing)
-        Dim timer As New Windows.Forms.Timer With {.Interval = 50}
+    Protected Shared Sub WhenShown(Of T As Form)(action As Action(Of T), Optional caption As String = Nothing, Optional interval As Integer = 50)
+        Dim timer As New Windows.Forms.Timer With {.Interval = interval}
         AddHandler timer.Tick, Sub()
                                    Dim form = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible AndAlso (caption Is Nothing OrElse f.Text = caption))
                                    If form Is Nothing Then Return
@@ -78,6 +78,14 @@ Public MustInherit Class ProgrammeTest
         If failure IsNot Nothing Then Throw New TargetInvocationException(failure)
         Return shown
     End Function
+
+    ''' <summary>Lets the window manager carry out a change of window state.</summary>
+    Protected Shared Sub Settle()
+        For i = 1 To 40
+            Application.DoEvents()
+            Thread.Sleep(50)
+        Next
+    End Sub
 
     ''' <summary>Calls a protected or private method, as the control itself does on an event.</summary>
     Protected Shared Function Raise(target As Object, methodName As String, ParamArray args As Object()) As Object

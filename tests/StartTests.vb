@@ -99,9 +99,11 @@ Public Class StartTests
                                                                                                                                thrown = True
                                                                                                                                Throw New InvalidOperationException("panne de test")
                                                                                                                            End Sub
-                                                                                                       w.Invalidate()
+                                                                                                       w.Refresh()
                                                                                                    End Sub)
                                                    AnswerMessage("ERREUR")
+                                                   ' Mono keeps the handlers of this process's earlier runs, each ending its loop: only this run's may stay.
+                                                   GetType(Application).GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Single(Function(f) f.FieldType Is GetType(Threading.ThreadExceptionEventHandler)).SetValue(Nothing, Nothing)
                                                End Sub)
         Assert.Contains("InvalidOperationException: panne de test", LogText())
     End Sub
