@@ -27,7 +27,6 @@ Namespace Lordaren.Progs.Objets.Security
     End Class
 
     Public Class ContexteExecution
-        Public Property Site As SiteExecProg
         Public Property Mode As ModeExecProg
         Public Property PublicationDirectory As String
         Public Property NewServeurSql As ServeurSql
@@ -46,7 +45,7 @@ Namespace Lordaren.Progs.Objets.Security
             Dim server = ini.GetString(section, "Server", Nothing)
             If server Is Nothing Then Return Nothing
             Return New ContexteExecution With {
-                .Site = site, .Mode = mode,
+                .Mode = mode,
                 .PublicationDirectory = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ini.GetString(section, "PublicationDirectory", ".")),
                 .NewServeurSql = New ServeurSql With {
                     .ServerNameOrIp = server, .ServerPort = CInt(ini.GetString(section, "Port", "5432")),
