@@ -56,12 +56,14 @@ Public Class FenetrePrincipaleTests
     End Sub
 
     <Fact>
-    Public Sub Load_TitleShowsPreProductionAndAdminNeedsTheRight()
+    Public Sub Load_TitleShowsPreProductionAndAdminNeedsTheRightEvenAfterMaj()
         Dim title As String = Nothing
         Dim adminEnabled As Boolean = True
         Rights("DELETE FROM droit_accorde")
         Run(Sub(w)
                 title = w.Text
+                Choose(w.cmbProgramme, "Diffusion Infocentre")
+                w.Btn_MAJ.PerformClick()
                 adminEnabled = w.Ck_ModeAdmin.Enabled
             End Sub, ModeExecProg.PRE_PRODUCTION)
         Rights("INSERT INTO droit_accorde VALUES (@p0, 'MODE_ADMIN', 'Execution')", Environment.UserName)

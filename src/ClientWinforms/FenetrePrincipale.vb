@@ -237,6 +237,8 @@ Namespace ClientWinforms
             Btn_MAJ.Enabled = False
             multiSel_Elements.Enabled = False
             Btn_Quitter.Enabled = False
+            ' Admin mode is given back after the update only if the user's rights had enabled it.
+            Dim bModeAdminEnabled As Boolean = Ck_ModeAdmin.Enabled
             Ck_ModeAdmin.Enabled = False
             cmbProgramme.ListeEnabled = False
             cmbInfoAffiche.ListeEnabled = False
@@ -285,7 +287,7 @@ Namespace ClientWinforms
             Btn_MAJ.Enabled = True
             multiSel_Elements.Enabled = True
             Btn_Quitter.Enabled = True
-            Ck_ModeAdmin.Enabled = True
+            Ck_ModeAdmin.Enabled = bModeAdminEnabled
             cmbProgramme.ListeEnabled = True
             cmbInfoAffiche.ListeEnabled = True
 
