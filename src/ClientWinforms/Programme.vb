@@ -17,7 +17,7 @@ Imports System.Threading
 
 Namespace ClientWinforms
 ''' <summary>
-''' Startup sequence for the tool. Each failed step jumps to GotoLabel instead of opening the main
+''' Startup sequence for the tool. Each failed step jumps to StartupFailed instead of opening the main
 ''' window.
 ''' </summary>
 Public NotInheritable Class Programme
@@ -81,7 +81,7 @@ Public NotInheritable Class Programme
         ' Without a context no database or update step can run, so startup stops here.
         If ctx Is Nothing Then
             UserMessage.MessageCritical("UTILISATION IMPOSSIBLE", "Le contexte d'exécution 'Site {0} / Mode {1}' n'a pas pu être chargé.", _SiteExec.ToString(), _ModeExec.ToString())
-            GoTo GotoLabel
+            GoTo StartupFailed
         End If
 
         ApplicationContext.SetContextValue("MAJIC_CONTEXT", ctx)
@@ -101,7 +101,7 @@ Public NotInheritable Class Programme
             Dim checkAction = updateChecker.Check(zipFile)
 
             If checkAction = UpdateCheckerAction.Abort Then
-                GoTo GotoLabel
+                GoTo StartupFailed
             End If
         End If
 
@@ -163,12 +163,12 @@ Public NotInheritable Class Programme
                                                     Application.Run(wnd)
                                                 End If
                                             End Using
-                                            ' Skips GotoLabel, so Application.Exit is not called
+                                            ' Skips StartupFailed, so Application.Exit is not called
                                             ' after a normal close.
                                             Return
                                         End If
 
-                                        GoTo GotoLabel
+                                        GoTo StartupFailed
                                     End If
                                 End If
                             End If
@@ -178,7 +178,7 @@ Public NotInheritable Class Programme
             End If
         End If
 ' Every failure path ends here. Under the test runner the process is left running.
-GotoLabel:
+StartupFailed:
         If Not _IsRunningWithAppTesteur Then
             Application.Exit()
         End If
