@@ -598,7 +598,7 @@ Namespace ClientWinforms
             ' throws on .Controls and an empty one throws on Controls(0). TryCast returns Nothing
             ' only when the child is not a MajICPanel.
             sNombouton = "{0}_{1}_{2}".ToFormatInvariant(_CtlMainPanel.Name, elem.NumColonne, elem.NumLigne)
-            Return TryCast(CType(_CtlMainPanel.Controls(sNombouton), Panel).Controls(0), MajICPanel)
+            Return TryCast(_CtlMainPanel.Controls(sNombouton).Controls(0), MajICPanel)
         End Function
 
 #End Region
@@ -619,7 +619,7 @@ Namespace ClientWinforms
 
             ucElem = TryCast(sender, MajICPanel)
 
-            If ucElem Is Nothing Then return
+            If ucElem Is Nothing Then Return
 
             Using f = Me.Services.GetRequiredService(Of MajElement)()
                 f.ModeAdmin = Me.Ck_ModeAdmin.Checked
@@ -689,7 +689,7 @@ Namespace ClientWinforms
             Return
         End Sub
 
-        Private Overloads Sub Element_DragLeave(ByVal sender As Object, ByVal e As System.EventArgs)
+        Private Sub Element_DragLeave(ByVal sender As Object, ByVal e As System.EventArgs)
             Dim myPanel As Panel
 
             myPanel = TryCast(sender, Panel)
@@ -730,8 +730,7 @@ Namespace ClientWinforms
             ' A cell without a Tag yields column 0 and row 0, which no cell built by BuildPanels
             ' has. Every cell built there sets its Tag.
             If myObject Is Nothing Then
-                Dim p As New PanelInfo()
-                myDestPanelInfo = p
+                myDestPanelInfo = New PanelInfo()
             Else
                 myDestPanelInfo = CType(myObject, PanelInfo)
             End If
@@ -797,8 +796,8 @@ Namespace ClientWinforms
             Dim myPanel As Panel
             myPanel = DirectCast(sender, Panel)
             If e.AllowedEffect = DragDropEffects.Move Then
-                CType(myPanel.Controls("Lbl_Suppression"), Label).BackColor = Color.FromArgb(255, 100, 100)
-                CType(myPanel.Controls("Lbl_Suppression"), Label).ForeColor = Color.White
+                myPanel.Controls("Lbl_Suppression").BackColor = Color.FromArgb(255, 100, 100)
+                myPanel.Controls("Lbl_Suppression").ForeColor = Color.White
             End If
 
             Return
